@@ -1,0 +1,149 @@
+using System;
+using System.IO;
+using System.Reflection;
+using System.Windows.Forms;
+using System.Resources;
+using NorvoLio.Main.Properties;
+using System.Drawing;
+using System.Xml;
+using System.Collections.Generic;
+using System.Net;
+using System.Runtime.InteropServices;
+using System.Security.Permissions;
+using System.Threading.Tasks;
+using System.Threading;
+using ACE;
+using MdiTabControl;
+namespace NorvoLio.Main
+{
+    [PermissionSet(SecurityAction.Demand, Name = "FullTrust")]
+    [System.Runtime.InteropServices.ComVisibleAttribute(true)]
+    public class frmAddOnsManage : Form
+    {
+        string appPath;
+        public string gbver = Assembly.GetExecutingAssembly().GetName().Version.ToString();
+        public string gbmode = "market";
+        public XmlDocument xmldoc;
+        private System.ComponentModel.IContainer components;
+        private Vornext.exBrowser.ExtendedWebBrowser wbMarket;
+        public frmAddOnsManage(string appPath, XmlDocument xmldoc)
+        {
+            this.appPath = appPath;
+            InitializeComponent();
+            Control.CheckForIllegalCrossThreadCalls = false;
+            frmBrowser mainBrowser = new frmBrowser(xmldoc, appPath);
+            wbMarket.ObjectForScripting = this;
+        }
+        public void alertJS(string message)
+        {
+            MessageBox.Show(message, "NorvoLio", MessageBoxButtons.OK, MessageBoxIcon.Warning);
+        }
+        public event Action<string> WorkerEvent;
+        public Worker newWorker()
+        {
+            return new Worker();
+        }
+        public void workerMessage(Worker worker, string src, string msg)
+        {
+            worker.Thread = new System.Threading.Thread(() =>
+            {
+                worker.WebBrowser = new WebBrowser();
+                string script = new StreamReader(new WebClient().OpenRead(src)).ReadToEnd();
+                worker.WebBrowser.DocumentText = "0";
+                worker.WebBrowser.Document.OpenNew(true);
+                worker.WebBrowser.Document.Write("<script>");
+                worker.WebBrowser.Document.Write("postMessage = function(sus) { document.title = sus };");
+                worker.WebBrowser.Document.Write(string.Format("{0}", script.Replace("onmessage", "window.onmessage").Replace("this.postMessage", "postMessage")));
+                worker.WebBrowser.Document.Write("</script>");
+                worker.WebBrowser.Document.InvokeScript("onmessage", new object[] { msg });
+                worker.Result = worker.WebBrowser.DocumentTitle;
+            });
+            worker.Thread.IsBackground = true;
+            worker.Thread.SetApartmentState(System.Threading.ApartmentState.STA);
+            try
+            {
+                worker.Thread.Start();
+            }
+            catch
+            {
+            }
+        }
+        public string workerResult(Worker worker)
+        {
+            try
+            {
+                return worker.Result;
+            }
+            catch
+            {
+                return "_GB.WAITING";
+            }
+        }
+        public void destroyWorker(Worker worker)
+        {
+            worker.Thread.Abort();
+            worker.Result = null;
+        }
+        public string getInstalledThemes()
+        {
+            List<string> InstalledThemesList = new List<string>();
+            foreach (FileInfo f in new DirectoryInfo(appPath + "\\themes\\").GetFiles("*.gbt"))
+                Assembly.Load(File.ReadAllBytes(appPath + "\\themes\\" + f));
+            foreach (Assembly assembly in AppDomain.CurrentDomain.GetAssemblies())
+            {
+                foreach (Type type in assembly.GetTypes())
+                {
+                    if (type.GetInterface("Theme") != null)
+                    {
+                        Theme theme = Activator.CreateInstance(type) as Theme;
+                        InstalledThemesList.Add(theme.Theme_Code());
+                    }
+                }
+            }
+            return string.Join(",", InstalledThemesList.ToArray());
+        }
+        public static Task Delay(double milliseconds)
+        {
+            var tcs = new TaskCompletionSource<bool>();
+            System.Timers.Timer timer = new System.Timers.Timer();
+            timer.Elapsed += (obj, args) =>
+            {
+                tcs.TrySetResult(true);
+            };
+            timer.Interval = milliseconds;
+            timer.AutoReset = false;
+            timer.Start();
+            return tcs.Task;
+        }
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing && components != null)
+            {
+                components.Dispose();
+            }
+            base.Dispose(disposing);
+        }
+        private void InitializeComponent()
+        {
+            this.wbMarket = new Vornext.exBrowser.ExtendedWebBrowser();
+            this.SuspendLayout();
+            this.wbMarket.AllowWebBrowserDrop = false;
+            this.wbMarket.Dock = DockStyle.Fill;
+            this.wbMarket.IsWebBrowserContextMenuEnabled = false;
+            this.wbMarket.Location = new Point(0, 0);
+            this.wbMarket.MinimumSize = new Size(20, 20);
+            this.wbMarket.Name = "wbMarket";
+            this.wbMarket.Size = new Size(800, 450);
+            this.wbMarket.TabIndex = 0;
+            this.wbMarket.Url = new Uri("http://192.168.100.32/Market/index.php", UriKind.Absolute);
+            this.AutoScaleDimensions = new SizeF(6F, 13F);
+            this.AutoScaleMode = AutoScaleMode.Font;
+            this.ClientSize = new Size(800, 450);
+            this.Controls.Add(this.wbMarket);
+            this.Icon = NorvoLio.Main.Properties.Resources.ICO125;
+            this.Name = "frmAddOnsManage";
+            this.Text = "Market";
+            this.ResumeLayout(false);
+        }
+    }
+}
