@@ -633,4 +633,138 @@ namespace NorvoLio.Main
             } while (apngChunk.ChunkType != "IEND");
         }
     }
+    /// <summary>
+    /// One chunk as read from the stream: big-endian length, four-character type, data and CRC.
+    /// The typed chunks above copy a read chunk and parse its data.
+    /// </summary>
+    internal class APNGChunk
+    {
+        public const string NAME = "APNGChunk";
+        private uint chunkLength;
+        private string chunkType;
+        private byte[] chunkData;
+        private uint chunkCRC;
+
+        public APNGChunk()
+        {
+        }
+
+        /// <summary>
+        /// Copies chunk, which must be of type expectedType, then parses its data. Image data that
+        /// comes from an fdAT chunk loses its leading 4-byte sequence number, so it reads as IDAT.
+        /// </summary>
+        public APNGChunk(APNGChunk chunk, string expectedType)
+        {
+            if (chunk.ChunkType != expectedType)
+            {
+                throw new ApplicationException(string.Format("Expected a chunk of type {0}, found {1}", expectedType, chunk.ChunkType));
+            }
+            this.chunkType = chunk.chunkType;
+            this.chunkData = chunk.chunkData;
+            this.chunkCRC = chunk.chunkCRC;
+            if (chunk is fdATChunk && expectedType == IDATChunk.NAME)
+            {
+                this.chunkData = new byte[chunk.chunkData.Length - 4];
+                Array.Copy(chunk.chunkData, 4, this.chunkData, 0, this.chunkData.Length);
+            }
+            this.chunkLength = (uint)this.chunkData.Length;
+            ParseData(this.chunkData);
+        }
+
+        public uint ChunkLength
+        {
+            get { return this.chunkLength; }
+        }
+
+        public string ChunkType
+        {
+            get { return this.chunkType; }
+            set { this.chunkType = value; }
+        }
+
+        public byte[] ChunkData
+        {
+            get { return this.chunkData; }
+        }
+
+        public uint ChunkCRC
+        {
+            get { return this.chunkCRC; }
+        }
+
+        public void Read(Stream stream)
+        {
+            this.chunkLength = Utils.ParseUint(Utils.ReadStream(stream, 4), 4);
+            this.chunkType = Encoding.ASCII.GetString(Utils.ReadStream(stream, 4));
+            this.chunkData = Utils.ReadStream(stream, this.chunkLength);
+            this.chunkCRC = Utils.ParseUint(Utils.ReadStream(stream, 4), 4);
+        }
+
+        protected virtual void ParseData(byte[] chunkData)
+        {
+        }
+    }
+
+    /// <summary>
+    /// One frame as a still PNG: the signature, then IHDR, the frame's image data and IEND.
+    /// </summary>
+    internal class PNG
+    {
+        private static byte[] signature = { 137, 80, 78, 71, 13, 10, 26, 10 };
+        private static uint[] crcTable;
+
+        public fcTLChunk FCTL;
+        public IHDRChunk IHDR;
+        public IDATChunk IDAT;
+        public IENDChunk IEND;
+
+        public Stream ToStream()
+        {
+            MemoryStream stream = new MemoryStream();
+            stream.Write(signature, 0, signature.Length);
+            WriteChunk(stream, this.IHDR);
+            WriteChunk(stream, this.IDAT);
+            WriteChunk(stream, this.IEND);
+            stream.Position = 0;
+            return stream;
+        }
+
+        /// <summary>
+        /// Writes length, type, data and a CRC computed over the type and data as written.
+        /// </summary>
+        private static void WriteChunk(Stream stream, APNGChunk chunk)
+        {
+            byte[] typeAndData = new byte[4 + chunk.ChunkData.Length];
+            Encoding.ASCII.GetBytes(chunk.ChunkType, 0, 4, typeAndData, 0);
+            Array.Copy(chunk.ChunkData, 0, typeAndData, 4, chunk.ChunkData.Length);
+            WriteUint(stream, (uint)chunk.ChunkData.Length);
+            stream.Write(typeAndData, 0, typeAndData.Length);
+            WriteUint(stream, Crc(typeAndData));
+        }
+
+        private static void WriteUint(Stream stream, uint value)
+        {
+            stream.Write(new byte[] { (byte)(value >> 24), (byte)(value >> 16), (byte)(value >> 8), (byte)value }, 0, 4);
+        }
+
+        private static uint Crc(byte[] bytes)
+        {
+            if (crcTable == null)
+            {
+                uint[] table = new uint[256];
+                for (uint n = 0; n < 256; n++)
+                {
+                    uint c = n;
+                    for (int k = 0; k < 8; k++)
+                        c = (c & 1) != 0 ? 0xEDB88320 ^ (c >> 1) : c >> 1;
+                    table[n] = c;
+                }
+                crcTable = table;
+            }
+            uint crc = 0xFFFFFFFF;
+            foreach (byte b in bytes)
+                crc = crcTable[(crc ^ b) & 0xFF] ^ (crc >> 8);
+            return crc ^ 0xFFFFFFFF;
+        }
+    }
 }
