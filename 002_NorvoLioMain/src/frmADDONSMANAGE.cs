@@ -29,7 +29,9 @@ namespace NorvoLio.Main
         public frmAddOnsManage(string appPath, XmlDocument xmldoc)
         {
             this.appPath = appPath;
+            this.xmldoc = xmldoc;
             InitializeComponent();
+            wbMarket.Url = new Uri(xmldoc.SelectSingleNode("gbrowser").SelectSingleNode("market").InnerText, UriKind.Absolute);
             Control.CheckForIllegalCrossThreadCalls = false;
             frmBrowser mainBrowser = new frmBrowser(xmldoc, appPath);
             wbMarket.ObjectForScripting = this;
@@ -88,7 +90,7 @@ namespace NorvoLio.Main
         {
             List<string> InstalledThemesList = new List<string>();
             foreach (FileInfo f in new DirectoryInfo(appPath + "\\themes\\").GetFiles("*.gbt"))
-                Assembly.Load(File.ReadAllBytes(appPath + "\\themes\\" + f));
+                Assembly.Load(File.ReadAllBytes(appPath + "\\themes\\" + f.Name));
             foreach (Assembly assembly in AppDomain.CurrentDomain.GetAssemblies())
             {
                 foreach (Type type in assembly.GetTypes())
@@ -96,7 +98,8 @@ namespace NorvoLio.Main
                     if (type.GetInterface("Theme") != null)
                     {
                         Theme theme = Activator.CreateInstance(type) as Theme;
-                        InstalledThemesList.Add(theme.Theme_Code());
+                        if (!InstalledThemesList.Contains(theme.Theme_Code()))
+                            InstalledThemesList.Add(theme.Theme_Code());
                     }
                 }
             }
@@ -135,7 +138,6 @@ namespace NorvoLio.Main
             this.wbMarket.Name = "wbMarket";
             this.wbMarket.Size = new Size(800, 450);
             this.wbMarket.TabIndex = 0;
-            this.wbMarket.Url = new Uri("http://192.168.100.32/Market/index.php", UriKind.Absolute);
             this.AutoScaleDimensions = new SizeF(6F, 13F);
             this.AutoScaleMode = AutoScaleMode.Font;
             this.ClientSize = new Size(800, 450);

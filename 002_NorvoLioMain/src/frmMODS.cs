@@ -28,7 +28,7 @@ namespace NorvoLio.Main
             this.appPath = appPath;
             this.frmMain = frmMain;
             foreach (FileInfo f in new DirectoryInfo(appPath + "\\addons\\").GetFiles("*.gbo"))
-                Assembly.Load(File.ReadAllBytes(appPath + "\\addons\\" + f));
+                Assembly.Load(File.ReadAllBytes(appPath + "\\addons\\" + f.Name));
             ReloadList();
         }
         public void AddAddOnItem(string key, string name, string description, string copyright, string author, Image logo)
