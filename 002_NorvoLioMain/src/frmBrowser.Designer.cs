@@ -111,6 +111,7 @@ namespace NorvoLio.Main
             this.wbBrowser.Size = new System.Drawing.Size(800, 273);
             this.wbBrowser.TabIndex = 0;
             this.wbBrowser.Navigated += new System.Windows.Forms.WebBrowserNavigatedEventHandler(this.wbBrowser_Navigated);
+            this.wbBrowser.DocumentCompleted += new System.Windows.Forms.WebBrowserDocumentCompletedEventHandler(this.wbBrowser_DocumentCompleted);
             // 
             // tbConsole
             // 

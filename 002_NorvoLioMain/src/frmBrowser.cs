@@ -442,6 +442,19 @@ namespace NorvoLio.Main
             this.Dispose();
         }
 
+        /// <summary>
+        /// Shows the page's source in the HTML Code tab and gives the page a console that writes
+        /// to the Console tab.
+        /// </summary>
+        private void wbBrowser_DocumentCompleted(object sender, WebBrowserDocumentCompletedEventArgs e)
+        {
+            txtCode.Text = wbBrowser.DocumentText;
+            formatString();
+            object[] parameters = { "(function () { function send(type) { return function (message) { window.external.consoleJS(String(message), type); }; }" +
+                " window.console = { log: send('log'), info: send('info'), warn: send('warn'), error: send('error'), clear: function () { window.external.clearConsole(); } }; })();" };
+            wbBrowser.Document.InvokeScript("eval", parameters);
+        }
+
         private void wbBrowser_Navigated(object sender, WebBrowserNavigatedEventArgs e)
         {
             allowLocation = false;

@@ -43,7 +43,7 @@ namespace NorvoLio.Main.Tests
         /// Hands the first visible form of type T to answer, from inside the modal loop that shows
         /// it.
         /// </summary>
-        public static void Answer<T>(Action<T> answer) where T : Form
+        public static IDisposable Answer<T>(Action<T> answer) where T : Form
         {
             System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 50 };
             timer.Tick += (s, e) =>
@@ -55,6 +55,7 @@ namespace NorvoLio.Main.Tests
                 answer(form);
             };
             timer.Start();
+            return timer;
         }
 
         /// <summary>
