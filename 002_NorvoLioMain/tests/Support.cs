@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -43,12 +44,12 @@ namespace NorvoLio.Main.Tests
         /// Hands the first visible form of type T to answer, from inside the modal loop that shows
         /// it.
         /// </summary>
-        public static IDisposable Answer<T>(Action<T> answer) where T : Form
+        public static IDisposable Answer<T>(Action<T> answer, Func<T, bool> which = null) where T : Form
         {
             System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 50 };
             timer.Tick += (s, e) =>
             {
-                T form = Application.OpenForms.OfType<T>().FirstOrDefault(f => f.Visible);
+                T form = Application.OpenForms.OfType<T>().FirstOrDefault(f => f.Visible && (which == null || which(f)));
                 if (form == null)
                     return;
                 timer.Dispose();
@@ -56,6 +57,29 @@ namespace NorvoLio.Main.Tests
             };
             timer.Start();
             return timer;
+        }
+
+        /// <summary>
+        /// Answers the next open or save dialog with path, typed into its file name box.
+        /// </summary>
+        public static IDisposable ChooseFile(string path)
+        {
+            return Answer<Form>(f =>
+            {
+                Control[] controls = All(f).ToArray();
+                controls.OfType<ComboBox>().First(c => c.GetType() == typeof(ComboBox) && c.DropDownStyle == ComboBoxStyle.DropDown).Text = path;
+                controls.OfType<Button>().First(b => b.Text == "Save" || b.Text == "Open").PerformClick();
+            }, f => f.GetType().FullName.StartsWith("System.Windows.Forms.CommonDialog"));
+        }
+
+        public static IEnumerable<Control> All(Control parent)
+        {
+            foreach (Control control in parent.Controls)
+            {
+                yield return control;
+                foreach (Control child in All(control))
+                    yield return child;
+            }
         }
 
         /// <summary>
