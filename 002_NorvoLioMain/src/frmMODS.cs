@@ -122,6 +122,7 @@ namespace NorvoLio.Main
                                 }
                                 this.lstAddOns.SelectedAddOn.EnabledAddOn = true;
                                 this.btnEnable.Text = "Disable";
+                                return;
                             }
                         }
                     }
@@ -141,6 +142,7 @@ namespace NorvoLio.Main
                                 addOn.disableAddOn(this.frmMain);
                                 this.lstAddOns.SelectedAddOn.EnabledAddOn = false;
                                 this.btnEnable.Text = "Enable";
+                                return;
                             }
                         }
                     }

@@ -86,6 +86,7 @@ namespace NorvoLio.Main.Tests
             using (App app = new App())
             {
                 Build("AddOn", "Toggle", app.Folder + "/addons/Toggle.gbo");
+                OpenAddOns(app);
                 frmAddOn window = OpenAddOns(app);
                 Button enable = Ui.Field<Button>(window, "btnEnable");
                 Ui.Call(Row(window, "Toggle"), "OnClick", EventArgs.Empty);
