@@ -64,7 +64,7 @@ namespace MdiTabControl
         /// <summary>
         /// Shows form inside a new tab page and selects it.
         /// </summary>
-        public TabPage Add(Form form)
+        public void Add(Form form)
         {
             TabPage page = new TabPage(form.Text);
             form.TopLevel = false;
@@ -76,7 +76,6 @@ namespace MdiTabControl
             tabs.TabPages.Add(page);
             tabs.SelectedTab = page;
             form.Show();
-            return page;
         }
     }
 }
