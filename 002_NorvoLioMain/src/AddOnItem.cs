@@ -65,6 +65,8 @@ namespace NorvoLio.Main
             lblDescription.Location = new Point(48, 26);
             lblDescription.Name = "lblDescription";
             // AddOnItem
+            AutoScaleDimensions = new SizeF(6F, 13F);
+            AutoScaleMode = AutoScaleMode.Font;
             BackColor = SystemColors.Window;
             Controls.Add(lblDescription);
             Controls.Add(lblTitle);

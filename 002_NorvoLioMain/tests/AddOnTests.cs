@@ -69,7 +69,9 @@ namespace NorvoLio.Main.Tests
                 using (Ui.ChooseFile(built))
                     Ui.Field<Button>(window, "btnInstallAddOn").PerformClick();
                 Assert.True(File.Exists(app.Folder + "/addons/Fresh.gbo"));
-                Ui.Call(Row(window, "Fresh"), "OnClick", EventArgs.Empty);
+                AddOnItem fresh = Row(window, "Fresh");
+                Assert.InRange(fresh.lblDescription.Bottom, 0, fresh.Height);
+                Ui.Call(fresh, "OnClick", EventArgs.Empty);
                 using (Ui.Answer<Form>(f => f.DialogResult = DialogResult.No, f => f.GetType().Name == "MessageBoxForm"))
                     Ui.Field<Button>(window, "btnRemove").PerformClick();
                 Assert.NotNull(Row(window, "Fresh"));
