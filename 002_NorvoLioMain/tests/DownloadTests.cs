@@ -127,6 +127,7 @@ namespace NorvoLio.Main.Tests
                 Ui.WaitFor(() => !row.pb.Visible);
                 Ui.Call(row, "OnClick", EventArgs.Empty);
                 download.btnOpenFile.PerformClick();
+                Ui.WaitFor(() => File.Exists("explorer.log") && File.ReadAllText("explorer.log").EndsWith(Environment.NewLine));
                 download.btnOpenFolder.PerformClick();
                 Ui.WaitFor(() => File.Exists("explorer.log") && File.ReadAllLines("explorer.log").Length == 2);
                 Assert.Equal(new[] { "explorer " + path, "explorer /select, " + path }.OrderBy(l => l), File.ReadAllLines("explorer.log").OrderBy(l => l));
