@@ -76,13 +76,23 @@ namespace NorvoLio.Main
         public static byte[] ReadStream(Stream stream, uint count)
         {
 
-            // Reads from the stream's current position. count is cast to int, so it must not
-            // exceed int.MaxValue.
+            // Reads from the stream's current position until count bytes are in; a stream that
+            // ends first throws EndOfStreamException. count is cast to int, so it must not exceed
+            // int.MaxValue.
             byte[] buffer = new byte[count];
 
             try
             {
-                stream.Read(buffer, 0, (int)count);
+                int read = 0;
+                while (read < count)
+                {
+                    int n = stream.Read(buffer, read, (int)count - read);
+                    if (n == 0)
+                    {
+                        throw new EndOfStreamException();
+                    }
+                    read += n;
+                }
             }
             catch (IOException)
             {
@@ -346,7 +356,7 @@ namespace NorvoLio.Main
 
     /// <summary>
     /// Splits an animated PNG into frames. Each fcTL starts one PNG, which combines the latest
-    /// IHDR, that frame's last data chunk and the shared IEND.
+    /// IHDR, that frame's data chunks and the shared IEND.
     /// </summary>
     public class APNG
     {
@@ -416,6 +426,7 @@ namespace NorvoLio.Main
         {
             this.chunks = new List<APNGChunk>();
             this.pngs = new List<PNG>();
+            this.headerChunk = null;
 
             Stream stream = File.OpenRead(filename);
             APNGHeader apngHeader = new APNGHeader();
@@ -453,6 +464,7 @@ namespace NorvoLio.Main
                         // A second acTL throws ApplicationException.
                         if (headerChunk != null)
                         {
+                            stream.Close();
                             throw new ApplicationException( string.Format("Only one chunk of type {0} is allowed", apngChunk.ChunkType) );
                         }
                         headerChunk = new acTLChunk(apngChunk);
@@ -493,9 +505,9 @@ namespace NorvoLio.Main
                         // kept in chunks.
                         if(currentPNG != null)
                         {
-                            // A later data chunk for the same frame replaces this one, so each
-                            // frame keeps only its last data chunk.
-                            currentPNG.IDAT = apngChunk as IDATChunk;
+                            // A frame's data may be split over several chunks; each is kept in
+                            // order.
+                            currentPNG.IDAT.Add(apngChunk as IDATChunk);
                         }
                         break;
                     case fdATChunk.NAME:
@@ -505,7 +517,7 @@ namespace NorvoLio.Main
                             // This renames the object that is also added to chunks, so ToString
                             // lists it as IDAT.
                             apngChunk.ChunkType = IDATChunk.NAME; // substitute for standard IDAT chunk type
-                            currentPNG.IDAT = new IDATChunk(apngChunk);
+                            currentPNG.IDAT.Add(new IDATChunk(apngChunk));
                         }
                         break;
                     case IENDChunk.NAME:
@@ -522,6 +534,7 @@ namespace NorvoLio.Main
 
                 chunks.Add(apngChunk);
             } while (apngChunk.ChunkType != "IEND");
+            stream.Close();
         }
         /// <summary>
         /// Load the APNG from an embedded resource assembly file
@@ -534,6 +547,7 @@ namespace NorvoLio.Main
             // both.
             this.chunks = new List<APNGChunk>();
             this.pngs = new List<PNG>();
+            this.headerChunk = null;
 
             //load the PNG from resource assembly
             Stream stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(resourceName);
@@ -572,6 +586,7 @@ namespace NorvoLio.Main
                     case acTLChunk.NAME:
                         if (headerChunk != null)
                         {
+                            stream.Close();
                             throw new ApplicationException(string.Format("Only one chunk of type {0} is allowed", apngChunk.ChunkType));
                         }
                         headerChunk = new acTLChunk(apngChunk);
@@ -608,7 +623,7 @@ namespace NorvoLio.Main
                         apngChunk = new IDATChunk(apngChunk);
                         if (currentPNG != null)
                         {
-                            currentPNG.IDAT = apngChunk as IDATChunk;
+                            currentPNG.IDAT.Add(apngChunk as IDATChunk);
                         }
                         break;
                     case fdATChunk.NAME:
@@ -616,7 +631,7 @@ namespace NorvoLio.Main
                         if (currentPNG != null)
                         {
                             apngChunk.ChunkType = IDATChunk.NAME; // substitute for standard IDAT chunk type
-                            currentPNG.IDAT = new IDATChunk(apngChunk);
+                            currentPNG.IDAT.Add(new IDATChunk(apngChunk));
                         }
                         break;
                     case IENDChunk.NAME:
@@ -631,6 +646,7 @@ namespace NorvoLio.Main
 
                 chunks.Add(apngChunk);
             } while (apngChunk.ChunkType != "IEND");
+            stream.Close();
         }
     }
     /// <summary>
@@ -706,7 +722,7 @@ namespace NorvoLio.Main
     }
 
     /// <summary>
-    /// One frame as a still PNG: the signature, then IHDR, the frame's image data and IEND.
+    /// One frame as a still PNG: the signature, then IHDR, the frame's image data chunks and IEND.
     /// </summary>
     internal class PNG
     {
@@ -715,7 +731,7 @@ namespace NorvoLio.Main
 
         public fcTLChunk FCTL;
         public IHDRChunk IHDR;
-        public IDATChunk IDAT;
+        public List<IDATChunk> IDAT = new List<IDATChunk>();
         public IENDChunk IEND;
 
         public Stream ToStream()
@@ -723,7 +739,8 @@ namespace NorvoLio.Main
             MemoryStream stream = new MemoryStream();
             stream.Write(signature, 0, signature.Length);
             WriteChunk(stream, this.IHDR);
-            WriteChunk(stream, this.IDAT);
+            foreach (IDATChunk idat in this.IDAT)
+                WriteChunk(stream, idat);
             WriteChunk(stream, this.IEND);
             stream.Position = 0;
             return stream;
