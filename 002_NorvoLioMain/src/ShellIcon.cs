@@ -33,8 +33,8 @@ namespace NorvoLio.Main
         private static extern bool DestroyIcon(IntPtr hIcon);
 
         /// <summary>
-        /// The shell's large icon for extension (such as ".zip"); the stock application icon where
-        /// the shell is not there.
+        /// The shell's large icon for extension (such as ".zip"); a copy of the stock application
+        /// icon where the shell is not there. The caller owns the icon and disposes it.
         /// </summary>
         public static Icon GetLargeIconFromExtension(string extension)
         {
@@ -52,7 +52,7 @@ namespace NorvoLio.Main
             catch (Exception)
             {
             }
-            return SystemIcons.Application;
+            return (Icon)SystemIcons.Application.Clone();
         }
     }
 }

@@ -47,8 +47,10 @@ namespace NorvoLio.Main
             string fn = file.Name;
             var extension = Path.GetExtension(fn);
 
-            Icon iconData = ShellIcon.GetLargeIconFromExtension(extension);
-            Image img = new Icon(iconData, 32, 32).ToBitmap();
+            Image img;
+            using (Icon iconData = ShellIcon.GetLargeIconFromExtension(extension))
+            using (Icon icon = new Icon(iconData, 32, 32))
+                img = icon.ToBitmap();
 
             var lvi = new DownloadItem();
             lvi.Filename = fn;
@@ -102,16 +104,16 @@ namespace NorvoLio.Main
                 lvi.pb.Visible = false;
                 lvi.lblInfo.Visible = false;
                 lvi.lblComplete.Visible = true;
-                // On a cancel, the partly written file at pathdir is removed. The row is still
-                // marked complete below.
-                if (e.Cancelled)
+                // On a cancel or an error, the partly written file at pathdir is removed. The row is
+                // still marked complete below, with the error in place of the size.
+                if (e.Cancelled || e.Error != null)
                 {
                     webClient.CancelAsync();
                     webClient.Dispose();
                     File.Delete(pathdir);
                 }
                 // Hour and minute are not padded, e.g. 9:05 shows as "9:5".
-                lvi.lblComplete.Text = string.Format("{0} - {1} - {2}", lvi.TotalSize, url.Host, DateTime.Now.Hour + ":" + DateTime.Now.Minute);
+                lvi.lblComplete.Text = string.Format("{0} - {1} - {2}", e.Error == null ? lvi.TotalSize : e.Error.Message, url.Host, DateTime.Now.Hour + ":" + DateTime.Now.Minute);
                 lvi.Height = 60;
             };
 
@@ -197,8 +199,8 @@ namespace NorvoLio.Main
         }
 
         /// <summary>
-        /// Each selected row's download is cancelled and the row removed inside a background task.
-        /// Any exception there is ignored.
+        /// Each selected row's download is cancelled and the row removed on the window's thread,
+        /// once this loop is done. Any exception there is ignored.
         /// </summary>
         private void btnDelete_Click(object sender, EventArgs e)
         {
@@ -210,7 +212,7 @@ namespace NorvoLio.Main
                 {
                     var webClient = (WebClient) lvi.Tag;
                     string pathdir = lvi.Path;
-                    Task.Factory.StartNew(() =>
+                    BeginInvoke((Action)(() =>
                         {
                             try
                             {
@@ -225,7 +227,7 @@ namespace NorvoLio.Main
                             {
                             }
                         }
-                    );
+                    ));
                 }
 
                 i += 1;
@@ -252,8 +254,9 @@ namespace NorvoLio.Main
         }
 
         /// <summary>
-        /// Only rows whose progress bar is hidden are disposed together with their client. The
-        /// completed handler hides that bar, so rows still downloading are left alone.
+        /// Only rows whose progress bar is hidden are disposed together with their client, on the
+        /// window's thread once this loop is done. The completed handler hides that bar, so rows
+        /// still downloading are left alone.
         /// </summary>
         private void btnClean_Click(object sender, EventArgs e)
         {
@@ -262,7 +265,7 @@ namespace NorvoLio.Main
             {
                 var lvi = (DownloadItem) lstDownload.Controls[i];
                 var webClient = (WebClient) lvi.Tag;
-                Task.Factory.StartNew(() =>
+                BeginInvoke((Action)(() =>
                     {
                         if (!lvi.pb.Visible)
                             try
@@ -274,7 +277,7 @@ namespace NorvoLio.Main
                             {
                             }
                     }
-                );
+                ));
                 i += 1;
             }
         }
@@ -291,8 +294,8 @@ namespace NorvoLio.Main
                     var webClient = (WebClient)lvi.Tag;
                     string pathdir = lvi.Path;
                     // Passing the file path to Explorer opens the file with its associated
-                    // program.
-                    Process.Start("explorer.exe", pathdir);
+                    // program. The quotes keep a path with spaces or commas as one argument.
+                    Process.Start("explorer.exe", "\"" + pathdir + "\"");
                 }
 
                 i += 1;

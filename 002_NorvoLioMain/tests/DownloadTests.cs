@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using System.Windows.Forms;
 using Xunit;
 
@@ -86,10 +87,30 @@ namespace NorvoLio.Main.Tests
                 download.AddLVItem("k", new Uri(server.Address + "big.bin"), 2000000, path);
                 download.Show();
                 DownloadItem row = Rows(download).Single();
+                Thread removedOn = null;
+                Ui.Field<lstDownload>(download, "lstDownload").ControlRemoved += (s, e) => removedOn = Thread.CurrentThread;
                 Ui.WaitFor(() => row.lblInfo.Text.Contains("remaining") && File.Exists(path));
                 Ui.Call(row, "OnClick", EventArgs.Empty);
                 download.btnDelete.PerformClick();
                 Ui.WaitFor(() => Rows(download).Length == 0 && !File.Exists(path));
+                Assert.Same(Thread.CurrentThread, removedOn);
+            }
+        }
+
+        [Fact]
+        public void FailedDownloadShowsTheErrorAndKeepsNoFile()
+        {
+            using (Server server = new Server(path => null))
+            using (App app = new App())
+            {
+                frmDownload download = app.Main.download;
+                string path = Path.Combine(app.Folder, "missing.bin");
+                download.AddLVItem("k", new Uri(server.Address + "missing.bin"), 10, path);
+                download.Show();
+                DownloadItem row = Rows(download).Single();
+                Ui.WaitFor(() => row.lblComplete.Visible);
+                Assert.StartsWith("The remote server returned an error: (404) Not Found. - 127.0.0.1 - ", row.lblComplete.Text);
+                Assert.False(File.Exists(path));
             }
         }
 
@@ -104,9 +125,12 @@ namespace NorvoLio.Main.Tests
                 download.AddLVItem("running", new Uri(server.Address + "slow"), 2000000, Path.Combine(app.Folder, "slow"));
                 download.Show();
                 DownloadItem running = Rows(download)[1];
+                Thread disposedOn = null;
+                Rows(download)[0].Disposed += (s, e) => disposedOn = Thread.CurrentThread;
                 Ui.WaitFor(() => !Rows(download)[0].pb.Visible);
                 download.btnClean.PerformClick();
                 Ui.WaitFor(() => Rows(download).Length == 1);
+                Assert.Same(Thread.CurrentThread, disposedOn);
                 Assert.Same(running, Rows(download).Single());
                 Assert.True(running.pb.Visible);
             }
