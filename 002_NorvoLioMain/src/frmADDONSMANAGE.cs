@@ -47,18 +47,33 @@ namespace NorvoLio.Main
         }
         public void workerMessage(Worker worker, string src, string msg)
         {
+            // The script must come from the market's own site.
+            Uri workerUri;
+            if (!Uri.TryCreate(wbMarket.Url, src, out workerUri) || Uri.Compare(workerUri, wbMarket.Url, UriComponents.SchemeAndServer, UriFormat.Unescaped, StringComparison.OrdinalIgnoreCase) != 0)
+                workerUri = null;
             worker.Thread = new System.Threading.Thread(() =>
             {
-                worker.WebBrowser = new WebBrowser();
-                string script = new StreamReader(new WebClient().OpenRead(src)).ReadToEnd();
-                worker.WebBrowser.DocumentText = "0";
-                worker.WebBrowser.Document.OpenNew(true);
-                worker.WebBrowser.Document.Write("<script>");
-                worker.WebBrowser.Document.Write("postMessage = function(sus) { document.title = sus };");
-                worker.WebBrowser.Document.Write(string.Format("{0}", script.Replace("onmessage", "window.onmessage").Replace("this.postMessage", "postMessage")));
-                worker.WebBrowser.Document.Write("</script>");
-                worker.WebBrowser.Document.InvokeScript("onmessage", new object[] { msg });
-                worker.Result = worker.WebBrowser.DocumentTitle;
+                if (workerUri == null) return;
+                try
+                {
+                    worker.WebBrowser = new WebBrowser();
+                    string script;
+                    using (WebClient client = new WebClient())
+                    using (StreamReader reader = new StreamReader(client.OpenRead(workerUri)))
+                        script = reader.ReadToEnd();
+                    worker.WebBrowser.DocumentText = "0";
+                    worker.WebBrowser.Document.OpenNew(true);
+                    worker.WebBrowser.Document.Write("<script>");
+                    worker.WebBrowser.Document.Write("postMessage = function(sus) { document.title = sus };");
+                    worker.WebBrowser.Document.Write(string.Format("{0}", script.Replace("onmessage", "window.onmessage").Replace("this.postMessage", "postMessage")));
+                    worker.WebBrowser.Document.Write("</script>");
+                    worker.WebBrowser.Document.InvokeScript("onmessage", new object[] { msg });
+                    worker.Result = worker.WebBrowser.DocumentTitle;
+                }
+                catch (Exception)
+                {
+                    // A script that can't be fetched or run leaves the worker with no result.
+                }
             });
             worker.Thread.IsBackground = true;
             worker.Thread.SetApartmentState(System.Threading.ApartmentState.STA);

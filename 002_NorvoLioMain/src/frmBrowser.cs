@@ -355,24 +355,35 @@ namespace NorvoLio.Main
         {
             Uri workerUri = null;
             try { workerUri = PageResourceUri(src); } catch (Exception) { workerUri = null; }
+            // Like a page's own workers, the script must come from the page's site.
+            if (workerUri != null && Uri.Compare(workerUri, wbBrowser.Url, UriComponents.SchemeAndServer, UriFormat.Unescaped, StringComparison.OrdinalIgnoreCase) != 0) workerUri = null;
             worker.Thread = new Thread(() =>
             {
                 if (workerUri == null) return;
-                worker.WebBrowser = new System.Windows.Forms.WebBrowser();
-                worker.WebBrowser.ObjectForScripting = worker;
+                try
+                {
+                    worker.WebBrowser = new System.Windows.Forms.WebBrowser();
+                    worker.WebBrowser.ObjectForScripting = worker;
 
-                WebClient workerClient = new WebClient();
-                StreamReader workerReader = new StreamReader(workerClient.OpenRead(workerUri));
+                    WebClient workerClient = new WebClient();
+                    StreamReader workerReader = new StreamReader(workerClient.OpenRead(workerUri));
 
-                string workerData = workerReader.ReadToEnd().Replace("onmessage","window.onmessage").Replace("this.postMessage", "postMessage");
+                    string workerData = workerReader.ReadToEnd().Replace("onmessage","window.onmessage").Replace("this.postMessage", "postMessage");
+                    workerReader.Dispose();
+                    workerClient.Dispose();
 
-                worker.WebBrowser.DocumentText = "0";
-                worker.WebBrowser.Document.OpenNew(true);
-                worker.WebBrowser.Document.Write("<html><head><script>postMessage = function(sus) { document.title = sus };</script></head><body><script>");
-                worker.WebBrowser.Document.Write(string.Format("{0}", workerData));
-                worker.WebBrowser.Document.Write(string.Format("</script></body></html>"));
-                worker.WebBrowser.Document.InvokeScript("onmessage", new object[] { msg });
-                worker.Result = worker.WebBrowser.DocumentTitle;
+                    worker.WebBrowser.DocumentText = "0";
+                    worker.WebBrowser.Document.OpenNew(true);
+                    worker.WebBrowser.Document.Write("<html><head><script>postMessage = function(sus) { document.title = sus };</script></head><body><script>");
+                    worker.WebBrowser.Document.Write(string.Format("{0}", workerData));
+                    worker.WebBrowser.Document.Write(string.Format("</script></body></html>"));
+                    worker.WebBrowser.Document.InvokeScript("onmessage", new object[] { msg });
+                    worker.Result = worker.WebBrowser.DocumentTitle;
+                }
+                catch (Exception)
+                {
+                    // A script that can't be fetched or run leaves the worker with no result.
+                }
             });
             worker.Thread.IsBackground = true;
             worker.Thread.SetApartmentState(ApartmentState.STA);

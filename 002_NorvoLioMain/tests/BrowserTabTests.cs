@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
@@ -159,6 +160,22 @@ namespace NorvoLio.Main.Tests
                 using (Ui.Answer<frmPermission>(f => { asked = true; f.DialogResult = DialogResult.OK; }))
                     Assert.Null(tab.newNotification("t", "m"));
                 Assert.False(asked);
+            }
+        }
+
+        [Fact]
+        public void WorkerFetchesItsScriptOnlyFromThePageSiteAndAFailedRunLeavesTheProgramGoing()
+        {
+            List<string> asked = new List<string>();
+            using (Server site = new Server(path => { lock (asked) asked.Add(path); return new byte[0]; }))
+            using (Server other = new Server(path => { lock (asked) asked.Add("other" + path); return new byte[0]; }))
+            using (App app = new App())
+            {
+                frmBrowser tab = app.Main.CurrentTab;
+                Ui.ShowPage(tab.wbBrowser, site.Address + "page.html");
+                Assert.Null(Ui.RunWorker(tab, other.Address + "w.js"));
+                Ui.RunWorker(tab, "w.js");
+                Assert.Equal(new[] { "/w.js" }, asked);
             }
         }
 

@@ -105,6 +105,19 @@ namespace NorvoLio.Main.Tests
             typeof(WebBrowser).GetField("url", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(browser, address);
         }
 
+        /// <summary>
+        /// Starts a worker of page (a tab or the market) on the script at src, as page script
+        /// does through window.external, and waits until it has ended; returns its result.
+        /// </summary>
+        public static string RunWorker(object page, string src)
+        {
+            object worker = page.GetType().GetMethod("newWorker").Invoke(page, null);
+            page.GetType().GetMethod("workerMessage").Invoke(page, new[] { worker, src, "hi" });
+            Func<string> result = () => (string)page.GetType().GetMethod("workerResult").Invoke(page, new[] { worker });
+            WaitFor(() => result() != "_GB.WAITING");
+            return result();
+        }
+
         public static object Call(object target, string method, params object[] args)
         {
             return target.GetType().GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(target, args);
