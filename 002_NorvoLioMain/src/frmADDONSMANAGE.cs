@@ -105,7 +105,8 @@ namespace NorvoLio.Main
         {
             List<string> InstalledThemesList = new List<string>();
             foreach (FileInfo f in new DirectoryInfo(appPath + "\\themes\\").GetFiles("*.gbt"))
-                Assembly.Load(File.ReadAllBytes(appPath + "\\themes\\" + f.Name));
+                if (!Array.Exists(AppDomain.CurrentDomain.GetAssemblies(), a => a.FullName == AssemblyName.GetAssemblyName(f.FullName).FullName))
+                    Assembly.Load(File.ReadAllBytes(appPath + "\\themes\\" + f.Name));
             foreach (Assembly assembly in AppDomain.CurrentDomain.GetAssemblies())
             {
                 foreach (Type type in assembly.GetTypes())

@@ -28,7 +28,8 @@ namespace NorvoLio.Main
             this.appPath = appPath;
             this.frmMain = frmMain;
             foreach (FileInfo f in new DirectoryInfo(appPath + "\\addons\\").GetFiles("*.gbo"))
-                Assembly.Load(File.ReadAllBytes(appPath + "\\addons\\" + f.Name));
+                if (!Array.Exists(AppDomain.CurrentDomain.GetAssemblies(), a => a.FullName == AssemblyName.GetAssemblyName(f.FullName).FullName))
+                    Assembly.Load(File.ReadAllBytes(appPath + "\\addons\\" + f.Name));
             ReloadList();
         }
         public void AddAddOnItem(string key, string name, string description, string copyright, string author, Image logo)
@@ -48,10 +49,12 @@ namespace NorvoLio.Main
             {
                 addOn.picThemeLogo.Image = new Icon(NorvoLio.Main.Properties.Resources.ICO114, 32, 32).ToBitmap();
             }
-            Resize += (sender, e) =>
+            EventHandler resize = (sender, e) =>
             {
                 addOn.lblDescription.MaximumSize = new Size(addOn.sSize.Width, 0);
             };
+            Resize += resize;
+            addOn.Disposed += (sender, e) => Resize -= resize;
             addOn.Dock = DockStyle.Top;
             this.lstAddOns.Controls.Add(addOn);
         }
@@ -64,6 +67,10 @@ namespace NorvoLio.Main
                     if (type.GetInterface("AddOn") != null)
                     {
                         AddOn addOn = Activator.CreateInstance(type) as AddOn;
+                        // An add-on stays loaded after Remove deletes its file: only those whose
+                        // file is in addons\ are listed.
+                        if (!File.Exists(appPath + "\\addons\\" + addOn.AddOn_Code() + ".gbo"))
+                            continue;
                         try
                         {
                             lstAddOns.Controls[addOn.AddOn_Code()].GetType();
@@ -85,7 +92,9 @@ namespace NorvoLio.Main
                 if (type.GetInterface("AddOn") != null)
                 {
                     AddOn addOn = Activator.CreateInstance(type) as AddOn;
-                    File.Copy(installAddOn.FileName, appPath + "\\addons\\" + addOn.AddOn_Code() + ".gbo", false);
+                    File.Copy(installAddOn.FileName, appPath + "\\addons\\" + addOn.AddOn_Code() + ".gbo", true);
+                    while (this.lstAddOns.Controls.Count > 0)
+                        this.lstAddOns.Controls[0].Dispose();
                     this.lstAddOns.Controls.Clear();
                     this.ReloadList();
                 }

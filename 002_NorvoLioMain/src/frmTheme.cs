@@ -24,7 +24,8 @@ namespace NorvoLio.Main
             this.xmldoc = xmldoc;
             this.appPath = appPath;
             foreach (FileInfo f in new DirectoryInfo(appPath + "\\themes\\").GetFiles("*.gbt"))
-                Assembly.Load(File.ReadAllBytes(appPath + "\\themes\\" + f.Name));
+                if (!Array.Exists(AppDomain.CurrentDomain.GetAssemblies(), a => a.FullName == AssemblyName.GetAssemblyName(f.FullName).FullName))
+                    Assembly.Load(File.ReadAllBytes(appPath + "\\themes\\" + f.Name));
             foreach (Assembly assembly in AppDomain.CurrentDomain.GetAssemblies())
             {
                 foreach (Type type in assembly.GetTypes())

@@ -1,5 +1,6 @@
 using System;
 using System.CodeDom.Compiler;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -68,6 +69,8 @@ namespace NorvoLio.Main.Tests
                 frmAddOn window = OpenAddOns(app);
                 using (Ui.ChooseFile(built))
                     Ui.Field<Button>(window, "btnInstallAddOn").PerformClick();
+                using (Ui.ChooseFile(built))
+                    Ui.Field<Button>(window, "btnInstallAddOn").PerformClick();
                 Assert.True(File.Exists(app.Folder + "/addons/Fresh.gbo"));
                 AddOnItem fresh = Row(window, "Fresh");
                 Assert.InRange(fresh.lblDescription.Bottom, 0, fresh.Height);
@@ -78,6 +81,10 @@ namespace NorvoLio.Main.Tests
                 using (Ui.Answer<Form>(f => f.DialogResult = DialogResult.Yes, f => f.GetType().Name == "MessageBoxForm"))
                     Ui.Field<Button>(window, "btnRemove").PerformClick();
                 Assert.False(File.Exists(app.Folder + "/addons/Fresh.gbo"));
+                Assert.Null(Row(window, "Fresh"));
+                using (Ui.ChooseFile(Build("AddOn", "Later", Path.Combine(app.Folder, "later.gbo"))))
+                    Ui.Field<Button>(window, "btnInstallAddOn").PerformClick();
+                Assert.NotNull(Row(window, "Later"));
                 Assert.Null(Row(window, "Fresh"));
             }
         }
@@ -101,6 +108,7 @@ namespace NorvoLio.Main.Tests
                 enable.PerformClick();
                 Assert.Equal("Toggle off", app.Main.Tag);
                 Assert.Equal("Enable", enable.Text);
+                Assert.Single(AppDomain.CurrentDomain.GetAssemblies(), a => a.GetName().Name == "Toggle");
             }
         }
 
@@ -117,6 +125,24 @@ namespace NorvoLio.Main.Tests
                 Assert.Contains("Dawn", first);
                 Assert.Contains("Noon", first);
                 Assert.Equal(first, market.getInstalledThemes().Split(','));
+                Assert.Single(AppDomain.CurrentDomain.GetAssemblies(), a => a.GetName().Name == "Dawn");
+            }
+        }
+
+        [Fact]
+        public void MarketWorkerFetchesItsScriptOnlyFromTheMarketSite()
+        {
+            List<string> asked = new List<string>();
+            using (Server site = new Server(path => { lock (asked) asked.Add(path); return new byte[0]; }))
+            using (Server other = new Server(path => { lock (asked) asked.Add("other" + path); return new byte[0]; }))
+            using (App app = new App())
+            {
+                app.Main.tbMenu.Items["btnMarket"].PerformClick();
+                frmAddOnsManage market = Application.OpenForms.OfType<frmAddOnsManage>().Single();
+                Ui.ShowPage(Ui.Field<WebBrowser>(market, "wbMarket"), site.Address + "Market/index.php");
+                Assert.Null(Ui.RunWorker(market, other.Address + "Market/w.js"));
+                Ui.RunWorker(market, "w.js");
+                Assert.Equal(new[] { "/Market/w.js" }, asked);
             }
         }
     }
