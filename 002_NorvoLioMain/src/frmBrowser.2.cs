@@ -20,15 +20,15 @@ namespace NorvoLio.Main
         {
             int index = 0;
 
-            if (chkMatchCase.MyCheckBox.Checked)
+            if (chkMatchCase.MyCheckBox.Checked && chkWholeWordOnly.MyCheckBox.Checked)
             {
-                index = 4;
+                index = 6;
             }
             else if (chkWholeWordOnly.MyCheckBox.Checked)
             {
                 index = 2;
             }
-            else if (chkMatchCase.MyCheckBox.Checked && chkWholeWordOnly.MyCheckBox.Checked)
+            else if (chkMatchCase.MyCheckBox.Checked)
             {
                 index = 4;
             }
@@ -54,15 +54,15 @@ namespace NorvoLio.Main
         {
             int index = 0;
 
-            if (chkMatchCase.MyCheckBox.Checked)
+            if (chkMatchCase.MyCheckBox.Checked && chkWholeWordOnly.MyCheckBox.Checked)
             {
-                index = 4;
+                index = 6;
             }
             else if (chkWholeWordOnly.MyCheckBox.Checked)
             {
                 index = 2;
             }
-            else if (chkMatchCase.MyCheckBox.Checked && chkWholeWordOnly.MyCheckBox.Checked)
+            else if (chkMatchCase.MyCheckBox.Checked)
             {
                 index = 4;
             }
