@@ -29,7 +29,8 @@ namespace NorvoLio.Main
             // Any change to the icon's size re-runs OnResize, which puts it back to 18x18 and
             // centres it again.
             _icon.SizeChanged += (o,e) => OnResize(e);
-            _icon.Image =new Icon(Resources.ICO101, 16, 16).ToBitmap();
+            using (Icon icon = new Icon(Resources.ICO101, 16, 16))
+                _icon.Image = icon.ToBitmap();
             _icon.Size = new Size(18, 18);
             // If the composition query fails, the icon keeps its default location until the first
             // resize.

@@ -142,7 +142,7 @@ namespace NorvoLio.Main
                     {
                         GeoCoordinateWatcher watcher = new GeoCoordinateWatcher();
                         watcher.TryStart(false, TimeSpan.FromMilliseconds(2000));
-                        Delay(1000);
+                        Delay(1000).Wait();
                         if (watcher.Position.Location.IsUnknown == false)
                         {
                             location[0] = watcher.Position.Location.Latitude.ToString();
@@ -165,6 +165,7 @@ namespace NorvoLio.Main
                             location[6] = "Unknown";
                             location[7] = "Unknown";
                         }
+                        watcher.Dispose();
                     }
                     catch(Exception)
                     {

@@ -41,8 +41,8 @@ namespace NorvoLio.Main
             {
                 // The form takes a new ToolStrip's font so the dialog text matches the toolbar.
                 // AutoScaleMode is None, so the layout does not grow with it.
-                var ts = new ToolStrip();
-                frm.Font = ts.Font;
+                using (var ts = new ToolStrip())
+                    frm.Font = ts.Font;
                 rtn = frm.ShowDialog();
             }
 

@@ -34,7 +34,7 @@ namespace System.Device.Location
         public DateTimeOffset Timestamp { get; private set; }
     }
 
-    public class GeoCoordinateWatcher
+    public class GeoCoordinateWatcher : IDisposable
     {
         public GeoCoordinateWatcher()
         {
@@ -62,6 +62,13 @@ namespace System.Device.Location
             };
             Position = new GeoPosition<GeoCoordinate>(DateTimeOffset.Now, location);
             return !location.IsUnknown;
+        }
+
+        /// <summary>
+        /// Nothing is held open: the position is read once, in TryStart.
+        /// </summary>
+        public void Dispose()
+        {
         }
     }
 }
