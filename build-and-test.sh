@@ -8,9 +8,10 @@ packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //'
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 vbtests="$PWD/001_UserCustomizableToolStrip/tests/bin/Release/net48/UserCustomizableToolStrip.Tests.dll"
 cd 002_NorvoLioMain/tests/bin/Release/net48
-# A fresh HOME per run: Mono keeps the file dialogs' last folder in ~/.mono, and a test folder
-# named there is gone by the next run, which makes the next dialog refuse its file.
+# A fresh HOME with a Desktop: Mono's file dialogs start in the last folder they saved in
+# ~/.mono, else in ~/Desktop, and refuse a file while neither exists; test folders are deleted.
 home=$(mktemp -d)
+mkdir "$home/Desktop"
 set +e
 xvfb-run -a -s "-screen 0 1280x800x24" env HOME="$home" MONO_IOMAP=all mono "$runner" NorvoLio.Main.Tests.dll "$vbtests" | tee /tmp/norvolio-tests.log
 status=${PIPESTATUS[0]}
