@@ -37,6 +37,7 @@ namespace NorvoLio.Main
                 index = 0;
             }
 
+            if (webBrowser1.Document == null) return false; // no page yet, as in a new tab
             IHTMLTxtRange textRange = (webBrowser1.Document.DomDocument as IHTMLDocument2).selection.createRange() as IHTMLTxtRange;
         
             textRange.collapse(true);
@@ -71,6 +72,7 @@ namespace NorvoLio.Main
                 index = 0;
             }
 
+            if (webBrowser1.Document == null) return false; // no page yet, as in a new tab
             IHTMLTxtRange textRange = (webBrowser1.Document.DomDocument as IHTMLDocument2).selection.createRange() as IHTMLTxtRange;
 
             textRange.collapse(false);

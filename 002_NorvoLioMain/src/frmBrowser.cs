@@ -422,7 +422,7 @@ namespace NorvoLio.Main
 
         private void txtConsole_KeyDown(object sender, KeyEventArgs e)
         {
-            if (e.KeyCode == Keys.Enter)
+            if (e.KeyCode == Keys.Enter && wbBrowser.Document != null)
             {
                 string functionToRun = txtConsole.Text;
                 if (!functionToRun.StartsWith("console.") && !functionToRun.StartsWith("var"))

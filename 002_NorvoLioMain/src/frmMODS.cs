@@ -102,6 +102,7 @@ namespace NorvoLio.Main
         }
         private void btnRemove_Click(object sender, EventArgs e)
         {            
+            if (lstAddOns.SelectedAddOn == null) return; // no add-on chosen yet
             if (MessageBox.Show("¿Do you want to delete this add-on?", "NorvoLio", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) == DialogResult.Yes)
             {
                 new FileInfo(appPath + "\\addons\\" + lstAddOns.SelectedAddOn.Name + ".gbo").Delete();
@@ -110,6 +111,7 @@ namespace NorvoLio.Main
         }
         private void btnEnable_Click(object sender, EventArgs e)
         {
+            if (lstAddOns.SelectedAddOn == null) return; // no add-on chosen yet
             if (btnEnable.Text == "Enable")
             {
                 foreach (Assembly assembly in AppDomain.CurrentDomain.GetAssemblies())

@@ -98,6 +98,10 @@ namespace NorvoLio.Main.Tests
                 OpenAddOns(app);
                 frmAddOn window = OpenAddOns(app);
                 Button enable = Ui.Field<Button>(window, "btnEnable");
+                enable.PerformClick();
+                Ui.Field<Button>(window, "btnRemove").PerformClick();
+                Assert.Null(app.Main.Tag);
+                Assert.True(File.Exists(app.Folder + "/addons/Toggle.gbo"));
                 Ui.Call(Row(window, "Toggle"), "OnClick", EventArgs.Empty);
                 Assert.Equal("Enable", enable.Text);
                 enable.PerformClick();

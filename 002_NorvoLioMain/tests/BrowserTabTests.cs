@@ -180,6 +180,20 @@ namespace NorvoLio.Main.Tests
         }
 
         [Fact]
+        public void ConsoleAndFindOnATabWithNoPageDoNothing()
+        {
+            using (App app = new App())
+            {
+                frmBrowser tab = app.Main.CurrentTab;
+                tab.txtConsole.Text = "1+1";
+                Ui.Call(tab, "txtConsole_KeyDown", tab, new KeyEventArgs(Keys.Enter));
+                Assert.Equal("1+1", tab.txtConsole.Text);
+                Assert.False(tab.FindNext("a", tab.wbBrowser));
+                Assert.False(tab.FindBefore("a", tab.wbBrowser));
+            }
+        }
+
+        [Fact]
         public void AddressBarHasTheSixSpacePrefixOnlyWhileUnfocused()
         {
             using (App app = new App())
