@@ -6,8 +6,8 @@ cd "$(dirname "$0")"
 dotnet build NorvoLio.slnx -c Release
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
-vbtests="$PWD/001_UserCustomizableToolStrip/tests/bin/Release/net48/UserCustomizableToolStrip.Tests.dll"
-cd 002_NorvoLioMain/tests/bin/Release/net48
+vbtests="$PWD/UserCustomizableToolStrip/tests/bin/Release/net48/UserCustomizableToolStrip.Tests.dll"
+cd NorvoLio.Main/tests/bin/Release/net48
 # A fresh HOME with a Desktop: Mono's file dialogs start in the last folder they saved in
 # ~/.mono, else in ~/Desktop, and refuse a file while neither exists; test folders are deleted.
 home=$(mktemp -d)
