@@ -109,7 +109,7 @@ namespace NorvoLio.Main
     /// </summary>
     internal class APNGHeader
     {
-        private static byte[] expectedSignature = { 137, 80, 78, 71, 13, 10, 26, 10 };
+        internal static byte[] expectedSignature = { 137, 80, 78, 71, 13, 10, 26, 10 };
         private byte[] signature;
         public APNGHeader()
         {
@@ -218,21 +218,21 @@ namespace NorvoLio.Main
         {
             int chunkOffset = 0;
 
-            this.redBackground = (UInt32)Utils.ParseUint(chunkData, 2, ref chunkOffset);
-            this.greenBackground = (UInt32)Utils.ParseUint(chunkData, 2, ref chunkOffset);
-            this.blueBackground = (UInt32)Utils.ParseUint(chunkData, 2, ref chunkOffset);
+            this.redBackground = Utils.ParseUint(chunkData, 2, ref chunkOffset);
+            this.greenBackground = Utils.ParseUint(chunkData, 2, ref chunkOffset);
+            this.blueBackground = Utils.ParseUint(chunkData, 2, ref chunkOffset);
 
             if (chunkData.Length > 6)
             {
-                this.mandatoryBackground = (UInt32)Utils.ParseUint(chunkData, 1, ref chunkOffset);
+                this.mandatoryBackground = Utils.ParseUint(chunkData, 1, ref chunkOffset);
             }
             if (chunkData.Length > 7)
             {
-                this.backgroundImageId = (UInt32)Utils.ParseUint(chunkData, 2, ref chunkOffset);
+                this.backgroundImageId = Utils.ParseUint(chunkData, 2, ref chunkOffset);
             }
             if (chunkData.Length > 9)
             {
-                this.backgroundTiling = (UInt32)Utils.ParseUint(chunkData, 1, ref chunkOffset);
+                this.backgroundTiling = Utils.ParseUint(chunkData, 1, ref chunkOffset);
             }
         }
     }
@@ -258,13 +258,13 @@ namespace NorvoLio.Main
         protected override void ParseData(byte[] chunkData)
         {
             int chunkOffset = 0;
-            this.width = (UInt32)Utils.ParseUint(chunkData, 4, ref chunkOffset);
-            this.height = (UInt32)Utils.ParseUint(chunkData, 4, ref chunkOffset);
-            this.bitDepth = (UInt32)Utils.ParseUint(chunkData, 1, ref chunkOffset);
-            this.colorType = (UInt32)Utils.ParseUint(chunkData, 1, ref chunkOffset);
-            this.compressionMethod = (UInt32)Utils.ParseUint(chunkData, 1, ref chunkOffset);
-            this.filterMethod = (UInt32)Utils.ParseUint(chunkData, 1, ref chunkOffset);
-            this.interlaceMethod = (UInt32)Utils.ParseUint(chunkData, 1, ref chunkOffset);
+            this.width = Utils.ParseUint(chunkData, 4, ref chunkOffset);
+            this.height = Utils.ParseUint(chunkData, 4, ref chunkOffset);
+            this.bitDepth = Utils.ParseUint(chunkData, 1, ref chunkOffset);
+            this.colorType = Utils.ParseUint(chunkData, 1, ref chunkOffset);
+            this.compressionMethod = Utils.ParseUint(chunkData, 1, ref chunkOffset);
+            this.filterMethod = Utils.ParseUint(chunkData, 1, ref chunkOffset);
+            this.interlaceMethod = Utils.ParseUint(chunkData, 1, ref chunkOffset);
         }
     }
 
@@ -349,8 +349,8 @@ namespace NorvoLio.Main
         {
             int chunkOffset = 0;
 
-            this.frameWidth = (UInt32)Utils.ParseUint(chunkData, 4, ref chunkOffset);
-            this.frameHeight = (UInt32)Utils.ParseUint(chunkData, 4, ref chunkOffset);
+            this.frameWidth = Utils.ParseUint(chunkData, 4, ref chunkOffset);
+            this.frameHeight = Utils.ParseUint(chunkData, 4, ref chunkOffset);
         }
     }
 
@@ -533,7 +533,7 @@ namespace NorvoLio.Main
                 }
 
                 chunks.Add(apngChunk);
-            } while (apngChunk.ChunkType != "IEND");
+            } while (apngChunk.ChunkType != IENDChunk.NAME);
             stream.Close();
         }
         /// <summary>
@@ -645,7 +645,7 @@ namespace NorvoLio.Main
                 }
 
                 chunks.Add(apngChunk);
-            } while (apngChunk.ChunkType != "IEND");
+            } while (apngChunk.ChunkType != IENDChunk.NAME);
             stream.Close();
         }
     }
@@ -726,7 +726,6 @@ namespace NorvoLio.Main
     /// </summary>
     internal class PNG
     {
-        private static byte[] signature = { 137, 80, 78, 71, 13, 10, 26, 10 };
         private static uint[] crcTable;
 
         public fcTLChunk FCTL;
@@ -737,7 +736,7 @@ namespace NorvoLio.Main
         public Stream ToStream()
         {
             MemoryStream stream = new MemoryStream();
-            stream.Write(signature, 0, signature.Length);
+            stream.Write(APNGHeader.expectedSignature, 0, APNGHeader.expectedSignature.Length);
             WriteChunk(stream, this.IHDR);
             foreach (IDATChunk idat in this.IDAT)
                 WriteChunk(stream, idat);
