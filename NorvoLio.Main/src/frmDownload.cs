@@ -122,11 +122,11 @@ namespace NorvoLio.Main
                 lvi.pb.Value = e.ProgressPercentage;
                 // Average bytes per second since the download started, scaled by 1.05. E.g.
                 // 2000000 bytes after 4 s gives 525000 B/s, shown as "512.70 KB/s".
-                double speed = Convert.ToDouble((e.BytesReceived * 1.05) / sw.Elapsed.TotalSeconds);
-                double partial = Convert.ToDouble(e.BytesReceived);
+                double speed = e.BytesReceived * 1.05 / sw.Elapsed.TotalSeconds;
+                double partial = e.BytesReceived;
                 // Seconds left at the current average speed. TotalBytesToReceive is -1 when the
                 // length is unknown, which makes this negative and lands in the seconds branch.
-                double time = (e.TotalBytesToReceive - e.BytesReceived) / Convert.ToDouble(speed);
+                double time = (e.TotalBytesToReceive - e.BytesReceived) / speed;
                 // Speed
                 if (speed < 1024)
                 {
@@ -211,7 +211,6 @@ namespace NorvoLio.Main
                 if (lvi.Selected)
                 {
                     var webClient = (WebClient) lvi.Tag;
-                    string pathdir = lvi.Path;
                     BeginInvoke((Action)(() =>
                         {
                             try
@@ -242,7 +241,6 @@ namespace NorvoLio.Main
                 var lvi = (DownloadItem) lstDownload.Controls[i];
                 if (lvi.Selected)
                 {
-                    var webClient = (WebClient)lvi.Tag;
                     string pathdir = lvi.Path;
                     // /select opens the containing folder with the file highlighted. The quotes
                     // keep a path with spaces as one argument.
@@ -291,7 +289,6 @@ namespace NorvoLio.Main
                 var lvi = (DownloadItem) lstDownload.Controls[i];
                 if (lvi.Selected)
                 {
-                    var webClient = (WebClient)lvi.Tag;
                     string pathdir = lvi.Path;
                     // Passing the file path to Explorer opens the file with its associated
                     // program. The quotes keep a path with spaces or commas as one argument.
