@@ -33,7 +33,6 @@ namespace NorvoLio.Main
             InitializeComponent();
             wbMarket.Url = new Uri(xmldoc.SelectSingleNode("gbrowser").SelectSingleNode("market").InnerText, UriKind.Absolute);
             Control.CheckForIllegalCrossThreadCalls = false;
-            frmBrowser mainBrowser = new frmBrowser(xmldoc, appPath);
             wbMarket.ObjectForScripting = this;
         }
         public void alertJS(string message)
@@ -64,8 +63,8 @@ namespace NorvoLio.Main
                     worker.WebBrowser.DocumentText = "0";
                     worker.WebBrowser.Document.OpenNew(true);
                     worker.WebBrowser.Document.Write("<script>");
-                    worker.WebBrowser.Document.Write("postMessage = function(sus) { document.title = sus };");
-                    worker.WebBrowser.Document.Write(string.Format("{0}", script.Replace("onmessage", "window.onmessage").Replace("this.postMessage", "postMessage")));
+                    worker.WebBrowser.Document.Write("postMessage = function(message) { document.title = message };");
+                    worker.WebBrowser.Document.Write(script.Replace("onmessage", "window.onmessage").Replace("this.postMessage", "postMessage"));
                     worker.WebBrowser.Document.Write("</script>");
                     worker.WebBrowser.Document.InvokeScript("onmessage", new object[] { msg });
                     worker.Result = worker.WebBrowser.DocumentTitle;

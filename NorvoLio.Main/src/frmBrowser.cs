@@ -84,14 +84,10 @@ namespace NorvoLio.Main
             Regex regex = new Regex(@"\b(for|while|if|try)\b");
             
             MatchCollection mc = regex.Matches(txtCode.Text);
-            int mIndx = 0;
-            int mLen = 0;
 
             foreach (Match m in mc)
             {
-                mIndx = m.Index;
-                mLen = m.Length;
-                txtCode.Select(mIndx, mLen);
+                txtCode.Select(m.Index, m.Length);
                 txtCode.SelectionColor = Color.Green;
             }
         }
@@ -232,11 +228,11 @@ namespace NorvoLio.Main
         public frmNotification newNotification(string title, string msg, string icon = null)
         {
             bool pageAlreadySetted = false;
-            XmlNode geoLocationNode = xmldoc.SelectSingleNode("gbrowser").SelectSingleNode("permissions").SelectSingleNode("notifications");
-            for (int i = 0; i < geoLocationNode.ChildNodes.Count; i++)
+            XmlNode notificationsNode = xmldoc.SelectSingleNode("gbrowser").SelectSingleNode("permissions").SelectSingleNode("notifications");
+            for (int i = 0; i < notificationsNode.ChildNodes.Count; i++)
             {
-                if (geoLocationNode.ChildNodes[i].InnerText == wbBrowser.Url.Host)
-                { pageAlreadySetted = true; allowNotifications = Convert.ToBoolean(geoLocationNode.ChildNodes[i].Attributes["allowed"].InnerText); }
+                if (notificationsNode.ChildNodes[i].InnerText == wbBrowser.Url.Host)
+                { pageAlreadySetted = true; allowNotifications = Convert.ToBoolean(notificationsNode.ChildNodes[i].Attributes["allowed"].InnerText); }
             }
 
             if (!pageAlreadySetted)
@@ -251,7 +247,7 @@ namespace NorvoLio.Main
                         allowNotifications = true;
                         if (frmP.chkRemind.Checked == false)
                         {
-                            geoLocationNode.InnerXml += string.Format("<page allowed=\"{0}\">{1}</page>", true, wbBrowser.Url.Host);
+                            notificationsNode.InnerXml += string.Format("<page allowed=\"{0}\">{1}</page>", true, wbBrowser.Url.Host);
                             xmldoc.Save(appPath + "\\GBCONFIG.XML");
                         }
                     }
@@ -260,7 +256,7 @@ namespace NorvoLio.Main
                         allowNotifications = false;
                         if (frmP.chkRemind.Checked == false)
                         {
-                            geoLocationNode.InnerXml += string.Format("<page allowed=\"{0}\">{1}</page>", false, wbBrowser.Url.Host);
+                            notificationsNode.InnerXml += string.Format("<page allowed=\"{0}\">{1}</page>", false, wbBrowser.Url.Host);
                             xmldoc.Save(appPath + "\\GBCONFIG.XML");
                         }
                     }
@@ -272,7 +268,7 @@ namespace NorvoLio.Main
                 Image defaultIcon = (new Icon((Properties.Resources.ICO119), 64, 64)).ToBitmap();
                 try
                 {
-                    WebClient webBrowserClient = new WebClient();
+                    WebClient iconClient = new WebClient();
                     var iconMem = new MemoryStream();
                     bool iconInserted = false;
                     string currentDir = (wbBrowser.Url.ToString().IndexOf("?") > -1 ? wbBrowser.Url.ToString().Substring(0, wbBrowser.Url.ToString().IndexOf("?")) : wbBrowser.Url.ToString());
@@ -281,11 +277,11 @@ namespace NorvoLio.Main
                     if (icon != null)
                     {
                         iconInserted = true;
-                        iconMem = (icon.StartsWith("./") ? new MemoryStream(webBrowserClient.DownloadData(currentDir + icon.Replace("./", "/"))) : (icon.StartsWith("/") && !icon.StartsWith("//") ? new MemoryStream(webBrowserClient.DownloadData("http://" + new Uri(wbBrowser.Url.ToString()).Host + icon)) : (icon.StartsWith("//") ? new MemoryStream(webBrowserClient.DownloadData("http:" + icon)) : (!icon.Contains("://") ? (!icon.StartsWith("../") ? new MemoryStream(webBrowserClient.DownloadData(currentDir + "/" + icon)) : new MemoryStream(webBrowserClient.DownloadData(hostDir + icon.Replace("../", "/")))) : new MemoryStream(webBrowserClient.DownloadData(PageResourceUri(icon)))))));
+                        iconMem = (icon.StartsWith("./") ? new MemoryStream(iconClient.DownloadData(currentDir + icon.Replace("./", "/"))) : (icon.StartsWith("/") && !icon.StartsWith("//") ? new MemoryStream(iconClient.DownloadData("http://" + new Uri(wbBrowser.Url.ToString()).Host + icon)) : (icon.StartsWith("//") ? new MemoryStream(iconClient.DownloadData("http:" + icon)) : (!icon.Contains("://") ? (!icon.StartsWith("../") ? new MemoryStream(iconClient.DownloadData(currentDir + "/" + icon)) : new MemoryStream(iconClient.DownloadData(hostDir + icon.Replace("../", "/")))) : new MemoryStream(iconClient.DownloadData(PageResourceUri(icon)))))));
                     }
                     if (iconInserted == false)
                     {
-                        iconMem = new MemoryStream(webBrowserClient.DownloadData("http://" + new Uri(wbBrowser.Url.ToString()).Host + "/favicon.ico"));
+                        iconMem = new MemoryStream(iconClient.DownloadData("http://" + new Uri(wbBrowser.Url.ToString()).Host + "/favicon.ico"));
                     }
                     defaultIcon = new Bitmap(iconMem);
                 }
@@ -375,9 +371,9 @@ namespace NorvoLio.Main
 
                     worker.WebBrowser.DocumentText = "0";
                     worker.WebBrowser.Document.OpenNew(true);
-                    worker.WebBrowser.Document.Write("<html><head><script>postMessage = function(sus) { document.title = sus };</script></head><body><script>");
-                    worker.WebBrowser.Document.Write(string.Format("{0}", workerData));
-                    worker.WebBrowser.Document.Write(string.Format("</script></body></html>"));
+                    worker.WebBrowser.Document.Write("<html><head><script>postMessage = function(message) { document.title = message };</script></head><body><script>");
+                    worker.WebBrowser.Document.Write(workerData);
+                    worker.WebBrowser.Document.Write("</script></body></html>");
                     worker.WebBrowser.Document.InvokeScript("onmessage", new object[] { msg });
                     worker.Result = worker.WebBrowser.DocumentTitle;
                 }
@@ -397,7 +393,7 @@ namespace NorvoLio.Main
 
         public string workerResult(Worker worker)
         {
-            try { string result = worker.Result; return result; } catch { return "_GB.WAITING"; }
+            try { return worker.Result; } catch { return "_GB.WAITING"; }
         }
 
         public void destroyWorker(Worker worker)
