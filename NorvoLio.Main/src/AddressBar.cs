@@ -138,7 +138,6 @@ namespace NorvoLio.Main
                     }
                 }
             }
-            control = null;
         }
         /// <summary>
         /// Every mouse and key event below repaints, so the overlay is drawn again after the native

@@ -48,7 +48,6 @@ namespace NorvoLio.Main
                     m++;
                 }
             }
-            control = null;
         }
 
         /// <summary>

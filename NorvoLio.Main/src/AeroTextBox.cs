@@ -36,7 +36,6 @@ namespace NorvoLio.Main
                     g.DrawImage(bitmap, new Point(-1, -1));
                 }
             }
-            control = null;
         }
         /// <summary>
         /// Each mouse event and each text change invalidates, so the overlay is drawn again after

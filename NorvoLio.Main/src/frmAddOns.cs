@@ -244,8 +244,7 @@ namespace NorvoLio.Main
         private MdiTabControl.TabControl tbADOS;
         public frmAddOns(XmlDataDocument xmldoc, string appPath, frmMain frmMain)
         {
-            ToolStrip dummy = new ToolStrip();
-            this.Font = dummy.Font;
+            this.Font = new ToolStrip().Font;
             InitializeComponent();
             this.appPath = appPath;
             this.xmldoc = xmldoc;

@@ -19,7 +19,7 @@ namespace NorvoLio.Main
         public frmCloseTabs()
         {
             InitializeComponent();
-            picIco.Image = new Icon((System.Drawing.Icon) Properties.Resources.ICO121, 32, 32).ToBitmap();
+            picIco.Image = new Icon(Properties.Resources.ICO121, 32, 32).ToBitmap();
             // Setting the label's font explicitly stops it from following the form's Font, so it
             // stays bold after ShowDialog2 changes that font.
             label1.Font = new Font(Font.FontFamily, Font.Size, System.Drawing.FontStyle.Bold);
