@@ -18,30 +18,30 @@ namespace NorvoLio.Main
 
         public bool FindBefore(string text, WebBrowser webBrowser1)
         {
-            int index = 0;
+            int flags = 0;
 
             if (chkMatchCase.MyCheckBox.Checked && chkWholeWordOnly.MyCheckBox.Checked)
             {
-                index = 6;
+                flags = 6;
             }
             else if (chkWholeWordOnly.MyCheckBox.Checked)
             {
-                index = 2;
+                flags = 2;
             }
             else if (chkMatchCase.MyCheckBox.Checked)
             {
-                index = 4;
+                flags = 4;
             }
             else
             {
-                index = 0;
+                flags = 0;
             }
 
             if (webBrowser1.Document == null) return false; // no page yet, as in a new tab
             IHTMLTxtRange textRange = (webBrowser1.Document.DomDocument as IHTMLDocument2).selection.createRange() as IHTMLTxtRange;
         
             textRange.collapse(true);
-            if (textRange.findText(text, -1, index))
+            if (textRange.findText(text, -1, flags))
             {
                 textRange.select();
                 return true;
@@ -53,30 +53,30 @@ namespace NorvoLio.Main
 
         public bool FindNext(string text, WebBrowser webBrowser1)
         {
-            int index = 0;
+            int flags = 0;
 
             if (chkMatchCase.MyCheckBox.Checked && chkWholeWordOnly.MyCheckBox.Checked)
             {
-                index = 6;
+                flags = 6;
             }
             else if (chkWholeWordOnly.MyCheckBox.Checked)
             {
-                index = 2;
+                flags = 2;
             }
             else if (chkMatchCase.MyCheckBox.Checked)
             {
-                index = 4;
+                flags = 4;
             }
             else
             {
-                index = 0;
+                flags = 0;
             }
 
             if (webBrowser1.Document == null) return false; // no page yet, as in a new tab
             IHTMLTxtRange textRange = (webBrowser1.Document.DomDocument as IHTMLDocument2).selection.createRange() as IHTMLTxtRange;
 
             textRange.collapse(false);
-            if (textRange.findText(text, 1000000, index))
+            if (textRange.findText(text, 1000000, flags))
             {
                 textRange.select();
                 return true;
